@@ -38,22 +38,29 @@ Public Class ValidCode
         Bitmaps = New Bitmap(sw, 17)
         grs = Graphics.FromImage(Bitmaps)
 
-        ' The colour arrives without "#", so it is added here.
-        grs.FillRectangle(New SolidBrush(ColorTranslator.FromHtml("#" & StrColor)), New Rectangle(0, 0, sw, 17))
-        grs.DrawString(Mid(ExtraCode, 1, 1), New Font("BatangChe", 10), New SolidBrush(ColorTranslator.FromHtml(getColor())), 3, 1.5)
-        grs.DrawString(Mid(ExtraCode, 2, 1), New Font("BatangChe", 10), New SolidBrush(ColorTranslator.FromHtml(getColor())), 12, 1.5)
-        grs.DrawString(Mid(ExtraCode, 3, 1), New Font("BatangChe", 10), New SolidBrush(ColorTranslator.FromHtml(getColor())), 21, 1.5)
-        grs.DrawString(Mid(ExtraCode, 4, 1), New Font("BatangChe", 10), New SolidBrush(ColorTranslator.FromHtml(getColor())), 30, 1.5)
+        Try
+            ' The colour arrives without "#", so it is added here.
+            Using BackBrush As New SolidBrush(ColorTranslator.FromHtml("#" & StrColor)), CodeFont As New Font("BatangChe", 10), _
+                  Brush1 As New SolidBrush(ColorTranslator.FromHtml(getColor())), Brush2 As New SolidBrush(ColorTranslator.FromHtml(getColor())), _
+                  Brush3 As New SolidBrush(ColorTranslator.FromHtml(getColor())), Brush4 As New SolidBrush(ColorTranslator.FromHtml(getColor()))
+                grs.FillRectangle(BackBrush, New Rectangle(0, 0, sw, 17))
+                grs.DrawString(Mid(ExtraCode, 1, 1), CodeFont, Brush1, 3, 1.5)
+                grs.DrawString(Mid(ExtraCode, 2, 1), CodeFont, Brush2, 12, 1.5)
+                grs.DrawString(Mid(ExtraCode, 3, 1), CodeFont, Brush3, 21, 1.5)
+                grs.DrawString(Mid(ExtraCode, 4, 1), CodeFont, Brush4, 30, 1.5)
+            End Using
 
 
-        Bitmaps.Save(ValiImgStream, System.Drawing.Imaging.ImageFormat.Png)
-        ' Clears any page output buffered so far, so the response body is only the PNG bytes.
-        Response.ClearContent()
-        Response.ContentType = "image/png"
-        Response.BinaryWrite(ValiImgStream.ToArray())
-        grs.Dispose()
-        Bitmaps.Dispose()
-        ValiImgStream.Close()
+            Bitmaps.Save(ValiImgStream, System.Drawing.Imaging.ImageFormat.Png)
+            ' Clears any page output buffered so far, so the response body is only the PNG bytes.
+            Response.ClearContent()
+            Response.ContentType = "image/png"
+            Response.BinaryWrite(ValiImgStream.ToArray())
+        Finally
+            grs.Dispose()
+            Bitmaps.Dispose()
+            ValiImgStream.Close()
+        End Try
 
     End Sub
 
@@ -67,7 +74,7 @@ Public Class ValidCode
         ' Ten single-character picks are joined, so the string always has ten characters and
         ' Substring(5, 4) cannot run past its end.
         For Num = 1 To 10
-            RndPath = RndPath & (RndNumString.Split(","c)(RandomIndex(33)))
+            RndPath = RndPath & (RndNumString.Split(","c)(RandomIndex(34)))
         Next
 
         text = RndPath.Substring(5, 4)
@@ -76,8 +83,8 @@ Public Class ValidCode
 
     Private Shared Function RandomIndex(ByVal count As Integer) As Integer
         Dim buffer(3) As Byte
-        ' Rejection sampling so every index is equally likely. For count 33, MaxValue Mod 33 is 3,
-        ' so limit is 4294967292, an exact multiple of 33, and the three values above it are
+        ' Rejection sampling so every index is equally likely. For count 34, MaxValue Mod 34 is 17,
+        ' so limit is 4294967278, an exact multiple of 34, and the 18 values from it up are
         ' redrawn.
         Dim limit As UInteger = UInteger.MaxValue - (UInteger.MaxValue Mod CUInt(count))
         Dim value As UInteger
