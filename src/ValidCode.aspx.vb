@@ -8,12 +8,12 @@ Public Class ValidCode
 
         Dim Ma As String = RndNum()
 
-        Dim str As String = Request.Item("Sname").ToString
+        Dim Sname As String = Request.Item("Sname").ToString
         ' Only "reg" and "com" store the code; any other value still returns an image but keeps
         ' nothing in the session.
-        If str = "reg" Then
+        If Sname = "reg" Then
             Session("regma") = LCase(Ma)
-        ElseIf str = "com" Then
+        ElseIf Sname = "com" Then
             Session("comma") = LCase(Ma)
         End If
 
