@@ -67,18 +67,18 @@ Public Class ValidCode
     Private Function RndNum() As String
 
         Dim RndNumString As String = "1,2,3,4,5,6,7,8,9,A,B,C,D,E,F,G,H,i,J,K,L,M,N,P,Q,R,S,T,U,W,V,X,Y,Z"
-        Dim RndPath As String = Nothing
-        Dim text As String
+        Dim RndChars As String = Nothing
+        Dim Code As String
         Dim Num As Int16
 
         ' Ten single-character picks are joined, so the string always has ten characters and
         ' Substring(5, 4) cannot run past its end.
         For Num = 1 To 10
-            RndPath = RndPath & (RndNumString.Split(","c)(RandomIndex(34)))
+            RndChars = RndChars & (RndNumString.Split(","c)(RandomIndex(34)))
         Next
 
-        text = RndPath.Substring(5, 4)
-        Return text
+        Code = RndChars.Substring(5, 4)
+        Return Code
     End Function
 
     Private Shared Function RandomIndex(ByVal count As Integer) As Integer
